@@ -475,13 +475,12 @@ Public Class AClas
             End If
         End If
 
-        ' Closing the receipt gets a longer wait. Delay is afterwards set to 250, not to its
-        ' previous value, so a delay chosen in the constructor is replaced after the first
-        ' receipt.
+        ' Closing the receipt gets a longer wait. Delay is afterwards set back to its previous value.
+        Dim previousDelay As Integer = Delay
         Delay = 1500
         Dim answer As Byte() = SendAndReceive(Commands.CloseFiscal)
 
-        Delay = 250
+        Delay = previousDelay
 
         Dim num As String = String.Empty
         If answer IsNot Nothing Then
@@ -684,12 +683,12 @@ Public Class AClas
 #Region "Helpers"
 
     ''' <summary>
-    ''' FormatNumber follows the current regional settings, including digit grouping, and the result
-    ''' is cut from the left to length characters. Under en-US, 12345.67 at two places gives
-    ''' "12,345.67", which becomes "12,345.6" for length 8.
+    ''' FormatNumber follows the current regional settings, without digit grouping, and the result
+    ''' is cut from the left to length characters. Under en-US, 123456.78 at two places gives
+    ''' "123456.78", which becomes "123456.7" for length 8.
     ''' </summary>
     Public Function Round(number As Decimal, precision As Integer, length As Integer) As String
-        Dim tstNumber As String = FormatNumber(number, precision)
+        Dim tstNumber As String = FormatNumber(number, precision, GroupDigits:=TriState.False)
         Return Left(tstNumber, length)
     End Function
 
