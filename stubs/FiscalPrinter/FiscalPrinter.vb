@@ -137,7 +137,7 @@ Public Class FiscalPrinter
                 mPaid = 0D
                 mAllReceipts = NextNumber(mAllReceipts)
                 mFiscalReceipts = NextNumber(mFiscalReceipts)
-                Print(If(mIsReturn, "RETURN RECEIPT", "FISCAL RECEIPT") & If(data.Length > 1, " TIN " & data.Substring(1), ""))
+                Print(If(mIsReturn, "RETURN RECEIPT ", "FISCAL RECEIPT ") & mFiscalReceipts & If(data.Length > 1, " TIN " & data.Substring(1), ""))
                 Return Encoding.Latin1.GetString(BitConverter.GetBytes(mAllReceipts).Concat(BitConverter.GetBytes(mFiscalReceipts)).ToArray())
             Case &H31, &H34 ' sale "text TAB dep TAB price[*qty][,±percent|;±amount]", 34 also on the display
                 If mReceipt Is Nothing Then Return "F"

@@ -1,0 +1,40 @@
+' Starts socat with two links in a temp folder, serves the stand-in printer on one end with a
+' StringWriter as its paper, and opens AClas on the other.
+Public Class PrinterFixture
+    Implements IDisposable
+
+    Public ReadOnly Folder As String = Directory.CreateTempSubdirectory().FullName
+    Public ReadOnly Paper As New StringWriter
+    Public ReadOnly Printer As AClas
+    Private ReadOnly mSocat As Process
+
+    Sub New()
+        mSocat = Process.Start("socat", $"pty,raw,echo=0,link={Folder}/printer pty,raw,echo=0,link={Folder}/pos")
+        Do Until File.Exists(Folder & "/printer") AndAlso File.Exists(Folder & "/pos")
+            Thread.Sleep(50)
+        Loop
+        Dim standIn As New Stubs.FiscalPrinter(Folder & "/printer", Paper)
+        Call New Thread(AddressOf standIn.Serve) With {.IsBackground = True}.Start()
+        Printer = New AClas(Folder & "/pos", 9600, Parity.None, 8, StopBits.One)
+        Printer.Connect()
+    End Sub
+
+    ''' <summary>What the stand-in printed since the last call.</summary>
+    Public Function TakePaper() As String
+        Dim text As String = Paper.ToString()
+        Paper.GetStringBuilder().Clear()
+        Return text
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Printer.DisConnect()
+        mSocat.Kill()
+        Directory.Delete(Folder, True)
+    End Sub
+
+End Class
+
+<CollectionDefinition("Printer")>
+Public Class PrinterCollection
+    Implements ICollectionFixture(Of PrinterFixture)
+End Class
