@@ -42,10 +42,9 @@ Public Class AClasTests
     <Fact>
     Public Sub PrintReceipt()
         mPrinter.Delay = 300
-        Dim paidCode As String = ""
         Dim change As Decimal
         Dim items As New List(Of Item) From {NewItem("Chair", 1234.5D, 1D), NewItem("Milk", 2.5D, 2D)}
-        Dim number As String = mPrinter.PrintReceipt(items, amountCash:=1000D, amountCard:=300D, paidCode:=paidCode, change:=change, isShowOnDisplay:=False)
+        Dim number As String = mPrinter.PrintReceipt(items, amountCash:=1000D, amountCard:=300D, change:=change, isShowOnDisplay:=False)
         Dim paper As String = mFixture.TakePaper()
         Assert.Equal(300, mPrinter.Delay)
         mPrinter.Delay = 250

@@ -4,7 +4,7 @@ Public Class PrinterFixture
     Implements IDisposable
 
     Public ReadOnly Folder As String = Directory.CreateTempSubdirectory().FullName
-    Public ReadOnly Paper As New StringWriter
+    Private ReadOnly mPaper As New StringWriter
     Public ReadOnly Printer As AClas
     Private ReadOnly mSocat As Process
 
@@ -13,7 +13,7 @@ Public Class PrinterFixture
         Do Until File.Exists(Folder & "/printer") AndAlso File.Exists(Folder & "/pos")
             Thread.Sleep(50)
         Loop
-        Dim standIn As New Stubs.FiscalPrinter(Folder & "/printer", Paper)
+        Dim standIn As New Stubs.FiscalPrinter(Folder & "/printer", mPaper)
         Call New Thread(AddressOf standIn.Serve) With {.IsBackground = True}.Start()
         Printer = New AClas(Folder & "/pos", 9600, Parity.None, 8, StopBits.One)
         Printer.Connect()
@@ -21,8 +21,8 @@ Public Class PrinterFixture
 
     ''' <summary>What the stand-in printed since the last call.</summary>
     Public Function TakePaper() As String
-        Dim text As String = Paper.ToString()
-        Paper.GetStringBuilder().Clear()
+        Dim text As String = mPaper.ToString()
+        mPaper.GetStringBuilder().Clear()
         Return text
     End Function
 
