@@ -233,10 +233,13 @@ Public Class AClas
         Dim idxOfSOH = Array.FindIndex(Of Byte)(dataBytes, 0, Function(x) (x = SOH))
 
         ' With no SOH in the buffer this keeps reading until one arrives, discarding what was read
-        ' before. There is no timeout or attempt limit.
+        ' before. Once nothing has arrived for twice Delay, Nothing is returned.
+        Dim deadline As Date = Now.AddMilliseconds(2 * Delay)
         While idxOfSOH = -1
 
+            If Now > deadline Then Return Nothing
             response = mPort.ReadExisting()
+            If response <> "" Then deadline = Now.AddMilliseconds(2 * Delay)
             dataBytes = System.Text.Encoding.ASCII.GetBytes(response)
             idxOfSOH = Array.FindIndex(Of Byte)(dataBytes, 0, Function(x) (x = SOH))
 
@@ -278,7 +281,7 @@ Public Class AClas
 
     ''' <summary>
     ''' The reply is read once, after Delay, or after twice Delay if nothing had arrived by then.
-    ''' Bytes arriving later are not part of this reply.
+    ''' Bytes arriving later are not part of this reply, and are dropped before the next request.
     ''' </summary>
     Private Function SendAndReceive(OpCode As Commands, Optional Data As String = "") As Byte()
         Try
@@ -288,6 +291,7 @@ Public Class AClas
             'Send Data
             If ADBuffer.Length Then
                 ' Interact with Pos
+                mPort.DiscardInBuffer()
                 mPort.Write(ADBuffer, 0, ADBuffer.Length())
                 ' Wait
                 Thread.Sleep(Delay)
@@ -420,7 +424,7 @@ Public Class AClas
             PaidCode = CStr(Chr(answer(0)))
             ' A failed parse leaves Change at 0. answer has at least one byte here, because
             ' ParseResponseData returns Nothing for an empty data field.
-            Decimal.TryParse(System.Text.Encoding.ASCII.GetString(answer, 1, answer.Length - 1), Change)
+            Decimal.TryParse(System.Text.Encoding.ASCII.GetString(answer, 1, answer.Length - 1), NumberStyles.Number, CultureInfo.InvariantCulture, Change)
         End If
 
     End Sub
@@ -478,9 +482,12 @@ Public Class AClas
         ' Closing the receipt gets a longer wait. Delay is afterwards set back to its previous value.
         Dim previousDelay As Integer = Delay
         Delay = 1500
-        Dim answer As Byte() = SendAndReceive(Commands.CloseFiscal)
-
-        Delay = previousDelay
+        Dim answer As Byte()
+        Try
+            answer = SendAndReceive(Commands.CloseFiscal)
+        Finally
+            Delay = previousDelay
+        End Try
 
         Dim num As String = String.Empty
         If answer IsNot Nothing Then
@@ -567,7 +574,7 @@ Public Class AClas
             sAbs = ";" & sign & Round(Math.Abs(abs), FDConstants.PRICE_PREC, FDConstants.PRICE_LEN)
         End If
 
-        ' Under en-US, text1 "Milk", department "1", price 2.5, qty 3, percent 10 and sign "-"
+        ' Text1 "Milk", department "1", price 2.5, qty 3, percent 10 and sign "-"
         ' give "Milk<TAB>1<TAB>2.50*3.000,-10.00".
         sData = text1 & text2 & vbTab & department & vbTab & Round(price, FDConstants.PRICE_PREC, FDConstants.PRICE_LEN) & sQty & sPercent & sAbs
 
@@ -646,9 +653,7 @@ Public Class AClas
 
     Public Sub RegisterDep(department As Integer, taxGr As String, limit As Short, sPrice As Decimal, line1 As String, Optional line2 As String = "")
 
-        ' sPrice goes through CStr, which follows the current culture, unlike the Round formatting
-        ' used for sales.
-        Dim sData As String = CStr(department) & "," & taxGr & "," & CStr(limit) & "," & CStr(sPrice) & "," & line1
+        Dim sData As String = CStr(department) & "," & taxGr & "," & CStr(limit) & "," & sPrice.ToString(CultureInfo.InvariantCulture) & "," & line1
 
         If Not String.IsNullOrWhiteSpace(line2) Then
             sData = sData & vbLf & line2
@@ -683,12 +688,12 @@ Public Class AClas
 #Region "Helpers"
 
     ''' <summary>
-    ''' FormatNumber follows the current regional settings, without digit grouping, and the result
-    ''' is cut from the left to length characters. Under en-US, 123456.78 at two places gives
-    ''' "123456.78", which becomes "123456.7" for length 8.
+    ''' The number has a point for its decimal mark in any culture, no digit grouping, and is cut
+    ''' from the left to length characters. 123456.78 at two places gives "123456.78", which
+    ''' becomes "123456.7" for length 8.
     ''' </summary>
     Public Function Round(number As Decimal, precision As Integer, length As Integer) As String
-        Dim tstNumber As String = FormatNumber(number, precision, GroupDigits:=TriState.False)
+        Dim tstNumber As String = number.ToString("F" & precision, CultureInfo.InvariantCulture)
         Return Left(tstNumber, length)
     End Function
 

@@ -15,6 +15,17 @@ Public Class AClasTests
         Return New Item With {.Department = "1", .Price = price, .productName = name, .Qty = qty}
     End Function
 
+    ' Runs job under a culture whose decimal mark is a comma.
+    Private Shared Sub WithDecimalComma(job As Action)
+        Dim culture As CultureInfo = CultureInfo.CurrentCulture
+        CultureInfo.CurrentCulture = New CultureInfo("de-DE")
+        Try
+            job()
+        Finally
+            CultureInfo.CurrentCulture = culture
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ConnectAndDisConnect()
         mPrinter.DisConnect()
@@ -55,6 +66,10 @@ Public Class AClasTests
 
         mPrinter.PrintReceipt(New List(Of Item) From {NewItem("Milk", 2.5D, 1D)}, isReturnReceipt:=True, amountCash:=2.5D)
         Assert.Contains("RETURN RECEIPT", mFixture.TakePaper())
+
+        WithDecimalComma(Sub() mPrinter.PrintReceipt(New List(Of Item) From {NewItem("Milk", 2.5D, 2D)}, amountCash:=10D, change:=change, isShowOnDisplay:=False))
+        Assert.Contains("TOTAL 5.00", mFixture.TakePaper())
+        Assert.Equal(5D, change)
     End Sub
 
     <Fact>
@@ -131,7 +146,7 @@ Public Class AClasTests
 
     <Fact>
     Public Sub RegisterDep()
-        mPrinter.RegisterDep(7, "A", 0, 0D, "Bakery")
+        WithDecimalComma(Sub() mPrinter.RegisterDep(7, "A", 0, 1.5D, "Bakery"))
         mPrinter.OpenReceipt(1, "")
         mPrinter.Sale("7", 1D, "Bun")
         mPrinter.CancleReceipt()
@@ -141,6 +156,35 @@ Public Class AClasTests
     <Fact>
     Public Sub GetTaxRates()
         Assert.Equal("A 18.00,B 8.00,C 0.00", mPrinter.GetTaxRates())
+
+        ' A reply that comes after the wait, here with no wait at all, is not read as the next one.
+        mPrinter.Delay = 0
+        mPrinter.FDStatus()
+        mPrinter.Delay = 250
+        Thread.Sleep(250)
+        Assert.Equal("A 18.00,B 8.00,C 0.00", mPrinter.GetTaxRates())
+    End Sub
+
+    ' A device that answers with a lone NAK, and no SOH, gives no data instead of a wait without end.
+    <Fact>
+    Public Sub GetTaxRatesFromReplyWithoutSOH()
+        Dim folder As String = Directory.CreateTempSubdirectory().FullName
+        Dim socat As Process = PrinterFixture.StartSocat(folder)
+        Dim device As New SerialPort(folder & "/printer")
+        device.Open()
+        Dim printer As New AClas(folder & "/pos", 9600, Parity.None, 8, StopBits.One)
+        printer.Connect()
+        Dim rates As Task(Of String) = Task.Run(Function() printer.GetTaxRates())
+        Do Until device.ReadByte() = &H3
+        Loop
+        device.Write(New Byte() {&H15}, 0, 1)
+        Dim answered As Boolean = rates.Wait(5000)
+        printer.DisConnect()
+        device.Close()
+        socat.Kill()
+        Directory.Delete(folder, True)
+        Assert.True(answered)
+        Assert.Equal("", rates.Result)
     End Sub
 
     <Fact>

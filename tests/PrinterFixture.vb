@@ -9,15 +9,21 @@ Public Class PrinterFixture
     Private ReadOnly mSocat As Process
 
     Sub New()
-        mSocat = Process.Start("socat", $"pty,raw,echo=0,link={Folder}/printer pty,raw,echo=0,link={Folder}/pos")
-        Do Until File.Exists(Folder & "/printer") AndAlso File.Exists(Folder & "/pos")
-            Thread.Sleep(50)
-        Loop
+        mSocat = StartSocat(Folder)
         Dim standIn As New Stubs.FiscalPrinter(Folder & "/printer", mPaper)
         Call New Thread(AddressOf standIn.Serve) With {.IsBackground = True}.Start()
         Printer = New AClas(Folder & "/pos", 9600, Parity.None, 8, StopBits.One)
         Printer.Connect()
     End Sub
+
+    ''' <summary>Links the two ends of a new pseudo-terminal pair as folder/printer and folder/pos.</summary>
+    Public Shared Function StartSocat(folder As String) As Process
+        Dim socat As Process = Process.Start("socat", $"pty,raw,echo=0,link={folder}/printer pty,raw,echo=0,link={folder}/pos")
+        Do Until File.Exists(folder & "/printer") AndAlso File.Exists(folder & "/pos")
+            Thread.Sleep(50)
+        Loop
+        Return socat
+    End Function
 
     ''' <summary>What the stand-in printed since the last call.</summary>
     Public Function TakePaper() As String
