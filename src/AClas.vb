@@ -262,7 +262,7 @@ Public Class AClas
             ' After the cut the layout is SOH, LEN, SEQ, CMD, then data up to the first 0x04. When
             ' no 0x04 follows, FindIndex gives -1 and dataLen goes negative, so Nothing is
             ' returned, the same as for an empty data field.
-            Dim dataLen As Integer = Array.FindIndex(Of Byte)(dataBytes, 4, Function(x) (x = 4)) - 4
+            Dim dataLen As Integer = Array.FindIndex(Of Byte)(dataBytes, 4, Function(x) (x = DIVIDER)) - 4
 
             If (dataLen > 0) Then
                 Dim dataArr As Byte() = New Byte(dataLen - 1) {}
@@ -329,11 +329,11 @@ Public Class AClas
 
         ' Operator IDs run from 1 to 20 and passwords hold at most 4 characters after trimming,
         ' matching OPER_MAX_CNT and OPER_MAX_PASS.
-        If OperatorID < 1 OrElse OperatorID > 20 Then
+        If OperatorID < 1 OrElse OperatorID > FDConstants.OPER_MAX_CNT Then
             Throw New AClasException(200)
         End If
 
-        If OperatorPassword.Length > 4 Then
+        If OperatorPassword.Length > FDConstants.OPER_MAX_PASS Then
             Throw New AClasException(201)
         End If
 
@@ -516,7 +516,7 @@ Public Class AClas
         Dim sData As String = String.Empty
 
         ' Names are cut to 20 characters, and a blank name is sent as "_".
-        line = Left(line, 20)
+        line = Left(line, FDConstants.NAME_LEN)
 
         If String.IsNullOrWhiteSpace(line) Then
             line = "_"
@@ -624,7 +624,7 @@ Public Class AClas
 #Region "Operators-2"
 
     Public Sub SetOperatorPassword(operatorID As Integer, oldPassword As String, newPassword As String)
-        If ((operatorID < 1) Or (operatorID > 20)) Then
+        If ((operatorID < 1) Or (operatorID > FDConstants.OPER_MAX_CNT)) Then
             Throw New AClasException(200)
         End If
 
@@ -633,7 +633,7 @@ Public Class AClas
 
     Public Sub SetOperatorName(operatorID As Integer, password As String, name As String)
 
-        If ((operatorID < 1) Or (operatorID > 20)) Then
+        If ((operatorID < 1) Or (operatorID > FDConstants.OPER_MAX_CNT)) Then
             Throw New AClasException(200)
         End If
 
