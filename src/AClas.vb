@@ -172,7 +172,7 @@ Public Class AClas
         ' The packet length counts LEN, SEQ, CMD, the data and SEP, offset by 0x20, so one data
         ' byte gives 0x25. The sum is Byte arithmetic, so data longer than 219 bytes raises
         ' OverflowException here.
-        SENDPACK_LEN = LenLEN + LenSEQ + LenCMD + CType(DataBytes.Length(), Byte) + LenSEP + CType(Offset, Byte)
+        SENDPACK_LEN = LenLEN + LenSEQ + LenCMD + CType(DataBytes.Length(), Byte) + LenSEP + Offset
 
         SEQ = GetSequence()
         'The command is a function
@@ -218,7 +218,6 @@ Public Class AClas
             For t As Integer = 0 To arr.Length - 1 Step 2
                 bw.Write(arr(t))
             Next
-            bw = Nothing
             Return mst.ToArray()
         End Using
     End Function
@@ -247,7 +246,7 @@ Public Class AClas
 
 
         'Array cut at [idxOfSOH] position
-        Dim newByteArr As Byte() = CType(Array.CreateInstance(GetType(Byte), dataBytes.Length - idxOfSOH), Byte())
+        Dim newByteArr As Byte() = New Byte(dataBytes.Length - idxOfSOH - 1) {}
 
         Array.Copy(dataBytes, idxOfSOH, newByteArr, 0, dataBytes.Length - idxOfSOH)
         'Commit the change
@@ -421,7 +420,7 @@ Public Class AClas
         Dim answer As Byte() = SendAndReceive(Commands.Total, totalData)
 
         If answer IsNot Nothing Then
-            PaidCode = CStr(Chr(answer(0)))
+            PaidCode = Chr(answer(0))
             ' A failed parse leaves Change at 0. answer has at least one byte here, because
             ' ParseResponseData returns Nothing for an empty data field.
             Decimal.TryParse(System.Text.Encoding.ASCII.GetString(answer, 1, answer.Length - 1), NumberStyles.Number, CultureInfo.InvariantCulture, Change)
@@ -693,8 +692,7 @@ Public Class AClas
     ''' becomes "123456.7" for length 8.
     ''' </summary>
     Public Function Round(number As Decimal, precision As Integer, length As Integer) As String
-        Dim tstNumber As String = number.ToString("F" & precision, CultureInfo.InvariantCulture)
-        Return Left(tstNumber, length)
+        Return Left(number.ToString("F" & precision, CultureInfo.InvariantCulture), length)
     End Function
 
     ''' <summary>
