@@ -24,7 +24,7 @@ Public Class AClas
     Dim mErrorOccurred As Boolean = False
     Dim mDeviceStatus As Integer = 0
 
-    'Reponse prompts
+    'Response prompts
     ReadOnly NAK As Byte = &H15
     ReadOnly SYN As Byte = &H16
     'Base for the packet length
@@ -175,7 +175,6 @@ Public Class AClas
         SENDPACK_LEN = LenLEN + LenSEQ + LenCMD + CType(DataBytes.Length(), Byte) + LenSEP + Offset
 
         SEQ = GetSequence()
-        'The command is a function
         Dim BCCsum As Integer = Convert.ToInt32(SENDPACK_LEN) + Convert.ToInt32(SEQ) + Convert.ToInt32(cmd) + Convert.ToInt32(SEP)
         Dim BCC0, BCC1, BCC2, BCC3 As Byte
         'Calculating checksum
@@ -209,7 +208,7 @@ Public Class AClas
             Return mst.ToArray
         End Using
 
-    End Function 'byte[]
+    End Function
 
     Private Function RemoveSecondBytes(arr As Byte()) As Byte()
         Using mst As New MemoryStream
@@ -286,12 +285,12 @@ Public Class AClas
         Try
             sCOMData = ""
 
-            Dim ADBuffer As Byte() = BuildRequest(OpCode, Data)
+            Dim request As Byte() = BuildRequest(OpCode, Data)
             'Send Data
-            If ADBuffer.Length Then
+            If request.Length Then
                 ' Interact with Pos
                 mPort.DiscardInBuffer()
-                mPort.Write(ADBuffer, 0, ADBuffer.Length())
+                mPort.Write(request, 0, request.Length())
                 ' Wait
                 Thread.Sleep(Delay)
 
@@ -308,14 +307,13 @@ Public Class AClas
 
                 Return ParseResponseData(sCOMData)
 
-            End If 'if (ADBuffer.Length())
+            End If
 
             Return Nothing
 
         Catch ex As Exception
             Throw ex
         End Try
-        'END OF TRY
     End Function
 
 #End Region
@@ -620,7 +618,7 @@ Public Class AClas
     End Function
 #End Region
 
-#Region "Operators-2"
+#Region "Operator Settings"
 
     Public Sub SetOperatorPassword(operatorID As Integer, oldPassword As String, newPassword As String)
         If ((operatorID < 1) Or (operatorID > FDConstants.OPER_MAX_CNT)) Then
